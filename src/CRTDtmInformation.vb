@@ -167,7 +167,7 @@ Public Class CRTDtmInformation
                    ' kept as they are. A Nothing path compares equal to "" here and is skipped.
                    If .DeviceTypeInformationPath <> "" AndAlso _
                    .DeviceTypeInformationPath.IndexOfAny(Path.InvalidPathChars) < 0 AndAlso Not Path.IsPathRooted(.DeviceTypeInformationPath) Then
-                       .DeviceTypeInformationPath = Path.Combine("..\", .DeviceTypeInformationPath)
+                       .DeviceTypeInformationPath = "..\" & .DeviceTypeInformationPath
                    End If
                    .DtmDevTypeID = myDeviceVersion.deviceTypeGuid.ToString
                    Try
