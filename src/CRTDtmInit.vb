@@ -98,18 +98,8 @@ Public Class CRTDtmInit
             .ProcessXMLFormTagElementList(sXml, "DevSupportedDataSet", lSupportedIds)
             .ProcessXMLFormTagElementList(sXml, "DevLanguageId", LanguageIds)
 
-            ProcessTemplateList(myXmlHelpers, sXml, "DevIconPath", DeviceIcons, _
-                Function(sEntry As String, lImage As RTDeviceImage)
-                    .ReplaceXMLFormTag(sEntry, "DevIconState", GetSchemaName(lImage.GraphicState, "dgs"), True)
-                    .ProcessXMLFormTagAttribute(sEntry, "DevIconPath", lImage.Path)
-                    Return sEntry
-                End Function)
-            ProcessTemplateList(myXmlHelpers, sXml, "DevBitmapPath", DeviceBitmaps, _
-                Function(sEntry As String, lImage As RTDeviceImage)
-                    .ReplaceXMLFormTag(sEntry, "DevBitmapState", GetSchemaName(lImage.GraphicState, "dgs"), True)
-                    .ProcessXMLFormTagAttribute(sEntry, "DevBitmapPath", lImage.Path)
-                    Return sEntry
-                End Function)
+            ProcessImageList(myXmlHelpers, sXml, "DevIcon", DeviceIcons)
+            ProcessImageList(myXmlHelpers, sXml, "DevBitmap", DeviceBitmaps)
             ProcessTemplateList(myXmlHelpers, sXml, "DevBusCategoryId", BusCategoryObjects, _
                 Function(sEntry As String, lCategory As RTBusCategory)
                     .ProcessXMLFormTagAttribute(sEntry, "DevBusCategoryId", lCategory.BusCategoryGUID)
@@ -167,6 +157,18 @@ Public Class CRTDtmInit
         If aEntries IsNot Nothing Then
             aXml = aXml.Insert(nPos, String.Concat(Array.ConvertAll(aEntries, Function(aEntry) aFill(sTemplate, aEntry))))
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Writes the image template, whose tags start with aTagPrefix, once per image.
+    ''' </summary>
+    Private Shared Sub ProcessImageList(ByVal aXmlHelpers As CRTXmlHelpers, ByRef aXml As String, ByVal aTagPrefix As String, ByVal aImages As RTDeviceImage())
+        ProcessTemplateList(aXmlHelpers, aXml, aTagPrefix & "Path", aImages, _
+            Function(sEntry As String, lImage As RTDeviceImage)
+                aXmlHelpers.ReplaceXMLFormTag(sEntry, aTagPrefix & "State", GetSchemaName(lImage.GraphicState, "dgs"), True)
+                aXmlHelpers.ProcessXMLFormTagAttribute(sEntry, aTagPrefix & "Path", lImage.Path)
+                Return sEntry
+            End Function)
     End Sub
 
     ''' <summary>
