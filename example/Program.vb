@@ -66,7 +66,7 @@ Module Program
 
         lContext.DtmDeviceInfo = lInformation.DtmDeviceTypes(0)
         Dim lFunctions As New CRTDtmFunctions()
-        lFunctions.SetFunctionFilter("ResetTotalizer", CRTDtmFunctions.RTFunctionStatusFlags.fsfNone, True, CRTOperationPhase.RTDtmOperationPhase.dopOperation)
+        lFunctions.SetFunctionFilter("ResetTotalizer", CRTDtmFunctions.RTFunctionStatusFlags.fsfToggle, False, CRTOperationPhase.RTDtmOperationPhase.dopOperation)
         lFunctions.BuildFunctions(lContext, CRTOperationPhase.RTDtmOperationPhase.dopOperation)
         Console.WriteLine(lFunctions.CreateXML(lContext))
     End Sub
