@@ -603,13 +603,15 @@ Public Class CRTDtmFunctions
                 m_tplFunction = .ExtractXMLFormTaggedElement(sDtmFuncsForm, "FuncName", nTmpPos)
                 m_tplDocument = .ExtractXMLFormTaggedElement(sDtmFuncsForm, "DocLabel", nTmpPos)
 
-                ' Before FDT 1.2.1, Resizable and Printable are dropped from the standard
-                ' function template only; the plain function template keeps them.
+                ' Before FDT 1.2.1, Resizable and Printable are dropped from both the standard
+                ' and the plain function template.
                 If Not m_bFdt121Behaviour Then
                     .ProcessXMLFormTagAttribute(sDtmFuncsForm, "DefaultFunctionId", Nothing)
 
                     .ProcessXMLFormTagAttribute(m_tplStdFunction, "FuncResizable", Nothing)
                     .ProcessXMLFormTagAttribute(m_tplStdFunction, "FuncPrintable", Nothing)
+                    .ProcessXMLFormTagAttribute(m_tplFunction, "FuncResizable", Nothing)
+                    .ProcessXMLFormTagAttribute(m_tplFunction, "FuncPrintable", Nothing)
                 End If
 
                 ' Build.

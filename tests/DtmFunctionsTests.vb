@@ -92,7 +92,7 @@ Public Class DtmFunctionsTests
 
         Assert.Null(TestCaller.Value(sXml, "//DtmFunctions/@defaultFunctionId"))
         Assert.Null(TestCaller.Value(sXml, "//StandardFunction[@name='F']/@resizable"))
-        Assert.Equal("true", TestCaller.Value(sXml, "//Function[@name='A']/@resizable"))
+        Assert.Null(TestCaller.Value(sXml, "//Function[@name='A']/@printable"))
         Assert.Empty(TestCaller.Nodes(sXml, "//Function[@name='Id']/fdt:ApplicationId"))
         Assert.DoesNotContain("$(", sXml)
     End Sub
