@@ -634,7 +634,7 @@ Public Class CRTDtmFunctions
                 .ReplaceXMLFormTag(sDtmFuncsForm, "Functions", Me.BuildFunctionGroup(RTContext.XmlHelpers, m_RootFunctions, FunctionItemLocation.Root, bIsHidden), False)
 
                 ' Finish.
-                Dim sRemovedTags() As String = .RemoveAllTaggedElements(sDtmFuncsForm)
+                .RemoveAllTaggedElements(sDtmFuncsForm)
                 sXml = sDtmFuncsForm
             End With
 

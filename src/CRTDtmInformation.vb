@@ -229,7 +229,7 @@ Public Class CRTDtmInformation
                    ''added for Busobject categorytype
                    If myDeviceVersion.ProtocolInfo.Name <> "" Then
                        ReDim .BusCategoryObjects(0)
-                       .BusCategoryObjects(0).BusCategoryGUID = CStr(myDeviceVersion.ProtocolInfo.Id.ToString().ToUpperInvariant())
+                       .BusCategoryObjects(0).BusCategoryGUID = myDeviceVersion.ProtocolInfo.Id.ToString().ToUpperInvariant()
                        .BusCategoryObjects(0).BusCategoryName = myDeviceVersion.ProtocolInfo.Name
                        Dim lCategorytype As CRTDtmInit.RTBusCategory.RTDTMCommunicationType
                        If myDeviceVersion.ProtocolInfo.Supported Then
