@@ -329,9 +329,9 @@ Public Class CRTDtmFunctions
         ' empty string.
         Dim lNestedItems(lItemsList.Count - 1) As String
         For i As Integer = 0 To lNestedItems.Length - 1
-            Dim lItemXml As CRTDtmFunctionInfo.CFunctionItem = DirectCast(lItemsList(i), CRTDtmFunctionInfo.CFunctionItem)
+            Dim lNestedItem As CRTDtmFunctionInfo.CFunctionItem = DirectCast(lItemsList(i), CRTDtmFunctionInfo.CFunctionItem)
             Dim bTmpIsHidden As Boolean = False
-            lNestedItems(i) = Me.BuildFunctionItemXml(aXmlHelpers, lItemXml, lItemLocation, bTmpIsHidden)
+            lNestedItems(i) = Me.BuildFunctionItemXml(aXmlHelpers, lNestedItem, lItemLocation, bTmpIsHidden)
             abIsHidden = abIsHidden And bTmpIsHidden
         Next
         aXmlHelpers.ReplaceXMLFormTag(sXml, "FunctionsHidden", abIsHidden, True)

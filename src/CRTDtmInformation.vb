@@ -70,7 +70,7 @@ Public Class CRTDtmInformation
                Dim lbFdt12 As Boolean
                Dim lsDeviceTypeInfoXml As String
                Dim lsDeviceTypeInfoArray() As String
-               Dim liLastArrayIndex As Integer
+               Dim liIndex As Integer
 
                myXmlHelpers = RTContext.XmlHelpers
                lsXmlFrag = myXmlHelpers.GetInstanceXMLForm("DTMInfo", True, Nothing)
@@ -93,8 +93,8 @@ Public Class CRTDtmInformation
                If Not m_DtmDeviceTypes Is Nothing Then
                    ' fill all device type elements by looping over the devices
                    ReDim lsDeviceTypeInfoArray(m_DtmDeviceTypes.Length - 1)
-                   For liLastArrayIndex = 0 To lsDeviceTypeInfoArray.Length - 1
-                       lsDeviceTypeInfoArray(liLastArrayIndex) = m_DtmDeviceTypes(liLastArrayIndex).CreateDtmDeviceTypeElementXML(RTContext)
+                   For liIndex = 0 To lsDeviceTypeInfoArray.Length - 1
+                       lsDeviceTypeInfoArray(liIndex) = m_DtmDeviceTypes(liIndex).CreateDtmDeviceTypeElementXML(RTContext)
                    Next
                    lsDeviceTypeInfoXml = String.Join(System.Environment.NewLine, lsDeviceTypeInfoArray)
                End If
