@@ -770,7 +770,7 @@ Public Class CRTDtmFunctions
     Protected Function BuildFunctionFilterKey(ByVal nOpPhase As Integer, ByVal aFunctionName As String) As String
         ' Keys combine the name with a single phase value, for example "Diag::4".
         ' ApplyFunctionFilters builds its lookup key from m_OpPhase the same way.
-        Return (aFunctionName & "::" & CType(nOpPhase, String))
+        Return (aFunctionName & "::" & nOpPhase)
     End Function
 
     Public Sub RemoveFunctionFilter(ByVal aFunctionName As String, _
